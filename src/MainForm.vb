@@ -96,7 +96,7 @@ Public Class MainForm
     End Sub
 
     Private Sub TagOptimize()
-        My.Settings.CodeCreditConnectionString(_credp_)
+        My.Settings.CodeCreditConnectionString = _credp_
 
     End Sub
 

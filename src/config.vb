@@ -191,8 +191,8 @@ Public Class CDbAdoxSession
 			OpenConnection()
 			table = catalog.Tables(tablename)
 			If table IsNot Nothing Then
-				For Each c As ADOX.Column In columns
-					table.Columns.Append(c, ADOX.DataTypeEnum.adVarWChar, 0)
+				For Each c As CAdoCol In columns
+					retValue = AddColumnToTable(tablename, c) And retValue
 				Next
 			End If
 			CloseConnection()
@@ -233,20 +233,21 @@ Public Class CDbAdoxSession
 	''' <param name="oldTablename">old table name</param>
 	''' <param name="newTablename">new table name</param>
 	Public Function RenameTable(ByVal oldTablename, ByVal newTablename) As Boolean
+		Dim retValue As Boolean = True
 		Dim table As New ADOX.Table
 		Try
 			OpenConnection()
 			' Assigning Name on an existing catalog entry renames the table in the database
-			' directly. The method returns False on every path, and failures show only in
-			' _errMsg.
+			' directly.
 			If catalog.Tables(oldTablename) IsNot Nothing Then
 				catalog.Tables(oldTablename).Name = newTablename
 			End If
 			CloseConnection()
 		Catch ex As Exception
+			retValue = False
 			_errMsg = ex.Message
 		End Try
-		Return False
+		Return retValue
 	End Function
 	''' <summary>
 	''' rename column

@@ -1,0 +1,5 @@
+''' <summary>
+''' Marks records that can be exported; CDbSessionObject implements it.
+''' </summary>
+Public Interface IExportable
+End Interface
