@@ -20,7 +20,7 @@ fi
 
 case "$mode" in
   test)
-    dotnet build tests/callaLor.Tests.vbproj -nologo -v quiet
+    dotnet build tests/callaLor.Tests.vbproj -nologo -v quiet -clp:ErrorsOnly
     runner="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
     set +e
     xvfb-run -a mono "$runner" tests/bin/Debug/net48/callaLor.Tests.dll -parallel none -noshadow | tee /tmp/callaLor-tests.log
@@ -32,7 +32,7 @@ case "$mode" in
     exit "$rc"
     ;;
   start)
-    dotnet build src/callaLor.vbproj -nologo -v quiet
+    dotnet build src/callaLor.vbproj -nologo -v quiet -clp:ErrorsOnly
     out=src/bin/Debug/net48
     for script in stubs/data/*.sql; do
       db="$out/$(basename "$script" .sql).accdb"

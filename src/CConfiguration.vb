@@ -226,8 +226,8 @@ Public Class CConfiguration
                     .AddParam("[key]", key, System.Data.DbType.AnsiString, System.Data.DataRowVersion.Current, System.Data.OleDb.OleDbType.Error, System.Data.ParameterDirection.Input, True, 2)
                 Else
                     .PrepareSelect(String.Format("SELECT * FROM [{0}] WHERE [group_name] like @p1 and [key] like @p2", _tablename))
-                    .AddParam("[key]", key, System.Data.DbType.AnsiString, System.Data.DataRowVersion.Current, System.Data.OleDb.OleDbType.Error, System.Data.ParameterDirection.Input, True, 2)
                     .AddParam("[group_name]", groupName, System.Data.DbType.AnsiString, System.Data.DataRowVersion.Current, System.Data.OleDb.OleDbType.Error, System.Data.ParameterDirection.Input, True, 2)
+                    .AddParam("[key]", key, System.Data.DbType.AnsiString, System.Data.DataRowVersion.Current, System.Data.OleDb.OleDbType.Error, System.Data.ParameterDirection.Input, True, 2)
                 End If
 
                 If (.ExecuteSelect() AndAlso .Read()) Then

@@ -161,7 +161,7 @@ Public Class CDbObjectManager
     Public Sub TransferFromToStockLog(_artId As String, _menge As Integer, _datum As Date, _mitarbeiter As Integer, Optional _bemerkung As String = "Thekenverkauf")
         For i = 0 To Sources.Count - 1
             If Sources(i).Exist(_artId) Then
-                Sources(i).TransferFromToStockLog(_artId, _menge, _datum, _mitarbeiter, _bemerkung)
+                Sources(i).TransferFromToStockLog(_artId, _menge, _datum, _mitarbeiter, 0, _bemerkung)
                 Exit For
             End If
         Next

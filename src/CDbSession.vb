@@ -137,6 +137,7 @@ Public Class CDbSession
             transaction.Rollback()
             transaction.Dispose()
             transaction = Nothing
+            EndNestedTxn()
         Else
             If _nestedCount > 1 AndAlso transaction IsNot Nothing Then
                 EndNestedTxn()

@@ -239,14 +239,13 @@ Public Class CVatData
     ''' miss returns an object with cleared values.
     ''' </summary>
     Public Shared Function retrieveByValue(ByVal value As Decimal) As CVatData
-        Dim res As CVatData = Nothing
+        Dim res As CVatData = New CVatData()
         _hasError = False
         With _session
             Try
                 .PrepareSelect("SELECT * FROM mwst_satz WHERE value=@p")
                 .AddParam("value", value, DbType.Decimal, DataRowVersion.Current, OleDb.OleDbType.Error, ParameterDirection.Input, True, 2)
                 If (.ExecuteSelect = True) Then
-                    res = New CVatData()
                     If (.Read()) Then
                         res.readData(_session)
                     End If

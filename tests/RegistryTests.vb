@@ -1,0 +1,100 @@
+''' <summary>
+''' The database registry, the version records and the update list.
+''' </summary>
+Public Class RegistryTests
+
+    Public Sub New()
+        Reset()
+    End Sub
+
+    <Fact>
+    Public Sub Registry_GivesConnectionsAndStoredVersionsByName()
+        Sql(DbFile("sms_pro_system"), "UPDATE version SET patch = 4")
+        Dim manager As New CDatabaseManager()
+        manager.Init("", "")
+
+        Using conn = manager.GetConnection("system")
+            conn.Open()
+            Assert.Equal(ConnectionState.Open, conn.State)
+        End Using
+        Assert.Contains(Folder & "\sms_pro_system.accdb", manager.GetConnectionString("system"))
+        Assert.Equal("1.0.0.4", manager.GetStr("system"))
+        Assert.Equal("1.0.0.27", manager.GetStr("rechnung"))
+
+        Assert.Null(manager.GetConnection("kasse"))
+        Assert.Equal("", manager.GetConnectionString("kasse"))
+        Assert.Equal("", manager.GetStr("kasse"))
+    End Sub
+
+    <Fact>
+    Public Sub UnlockConnection_KeepsAConnectionThatOpens()
+        Dim db As CDatabase = CDatabaseManager.Create().DbList.First(Function(d) d.InternalName = "rechnung")
+        Using conn = db.GetConnection()
+            db.UnlockConnection(conn)
+            conn.Open()
+            Assert.Equal(ConnectionState.Open, conn.State)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Version_ReadsUpdatesAndCompares()
+        Using conn = CDatabaseManager.Create().GetConnection("artikel")
+            Dim version As New CVersion(conn)
+            Assert.Equal("1.0.0.5", version.Str)
+            Assert.Equal(1005, version.Int)
+
+            version.IncMinor()
+            Assert.True(version.UpdateVersion())
+            Assert.Equal("1.0.1.0", New CVersion(conn).Str)
+
+            Assert.Equal(0, version.Equal("1.0.1.0"))
+            Assert.Equal(1, version.Equal("1.0.1.1"))
+            Assert.Equal(-1, version.Equal("1.0.0.9"))
+            Assert.Equal(-1, version.Equal("1.0.1"))
+            Assert.Equal(-1, version.Equal(""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Version_CreatesTheRowWhenTheTableHasNone()
+        Sql(DbFile("sms_pro_service"), "DELETE FROM version")
+        Using conn = CDatabaseManager.Create().GetConnection("service")
+            Dim version As New CVersion(conn)
+            Assert.Equal("1.0.0.0", version.Str)
+        End Using
+        Assert.Equal("1.0.0.0", Sql(DbFile("sms_pro_service"), "SELECT main || '.' || major || '.' || minor || '.' || patch FROM version"))
+    End Sub
+
+    <Fact>
+    Public Sub Version_CountsUpAndParses()
+        Dim version As New CVersion("1.2.3.4")
+        version.IncPatch()
+        Assert.Equal("1.2.3.5", version.Str)
+        version.IncMinor()
+        Assert.Equal("1.2.4.0", version.Str)
+        version.IncMajor()
+        Assert.Equal("1.3.0.0", version.Str)
+        version.IncMain()
+        Assert.Equal("2.0.0.0", version.Str)
+        version.Str = "3.1"
+        Assert.Equal("2.0.0.0", version.Str)
+        Assert.Equal("1.2.3.4", New CVersion(1234).Str)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateInfo_ReadsLinesByTheHeadersColumns()
+        CUpdateInfo.HeaderIndex("Software;Name;Version;Date;Needed Installation;Comments")
+        Dim info As New CUpdateInfo("Kasse;callaLor;1.0.0.5;2020-07-01;1.0.0.3;MwSt")
+        Assert.Equal("Kasse", info.program)
+        Assert.Equal("callaLor", info.name)
+        Assert.Equal(New Date(2020, 7, 1), info.datum)
+        Assert.Equal("MwSt", info.description)
+        Assert.Equal(1005, info.versionObj.Int)
+        Assert.Equal("1.0.0.3", info.neededVersionObj.Str)
+
+        Dim shortLine As New CUpdateInfo("callaLor;1.0.0.5")
+        Assert.Null(shortLine.name)
+        Assert.Null(shortLine.versionObj)
+    End Sub
+
+End Class
