@@ -32,7 +32,6 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbParameter
-        Public Property ParameterName As String
         Public Property Value As Object
         Public Property DbType As DbType
         Public Property SourceVersion As DataRowVersion
@@ -42,14 +41,11 @@ Namespace Global.System.Data.OleDb
         Public Property Scale As Byte
 
         Public Sub New(name As String, value As Object)
-            ParameterName = name
             Me.Value = value
         End Sub
     End Class
 
     Public Class OleDbConnection
-        Implements IDisposable
-
         Friend Sqlite As SqliteConnection
         Friend Transaction As OleDbTransaction
 
@@ -85,10 +81,6 @@ Namespace Global.System.Data.OleDb
             Sqlite = Nothing
         End Sub
 
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
-        End Sub
-
         Public Function BeginTransaction() As OleDbTransaction
             ' ReadCommitted starts a deferred SQLite transaction, which takes no write lock until it writes.
             Transaction = New OleDbTransaction(Me, Sqlite.BeginTransaction(IsolationLevel.ReadCommitted))
@@ -96,21 +88,20 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' "tables": TABLE_NAME and TABLE_TYPE of each table and view. "columns" with the restrictions
+        ''' "tables": TABLE_NAME of each table and view. "columns" with the restrictions
         ''' catalog, schema, table, column: a row per column in column order, with DATA_TYPE as the
         ''' OleDbType number of its declared type.
         ''' </summary>
         Public Function GetSchema(collectionName As String, Optional restrictionValues() As String = Nothing) As DataTable
             If collectionName.ToLowerInvariant() = "tables" Then
-                Return Query("SELECT name AS TABLE_NAME, upper(type) AS TABLE_TYPE FROM sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite_%' ORDER BY name")
+                Return Query("SELECT name AS TABLE_NAME FROM sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite_%' ORDER BY name")
             End If
             Dim columns As New DataTable("Columns")
-            columns.Columns.Add("TABLE_NAME")
             columns.Columns.Add("COLUMN_NAME")
             columns.Columns.Add("DATA_TYPE", GetType(Integer))
             For Each row As DataRow In TableInfo(restrictionValues(2)).Rows
                 If restrictionValues.Length < 4 OrElse restrictionValues(3) Is Nothing OrElse restrictionValues(3) = row("name") Then
-                    columns.Rows.Add(restrictionValues(2), row("name"), OleDbTypeOf(row("type")))
+                    columns.Rows.Add(row("name"), OleDbTypeOf(row("type")))
                 End If
             Next
             Return columns
@@ -120,7 +111,6 @@ Namespace Global.System.Data.OleDb
         ''' Only the primary keys: TABLE_CATALOG, TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME in key order.
         ''' </summary>
         Public Function GetOleDbSchemaTable(schema As Guid, restrictions As Object()) As DataTable
-            If schema <> OleDbSchemaGuid.Primary_Keys Then Throw New ArgumentException("Schema not supported by the stand-in.")
             Dim keys As New DataTable("Primary_Keys")
             For Each name As String In {"TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME", "COLUMN_NAME"}
                 keys.Columns.Add(name)

@@ -8,15 +8,23 @@ Public Class RegistryTests
     End Sub
 
     <Fact>
+    Public Sub DataDirectory_IsKeptOrElseTheProgramsFolder()
+        Assert.Equal(Folder, CApplicationManager.DataDirectory)
+        AppDomain.CurrentDomain.SetData("DataDirectory", Nothing)
+        CApplicationManager.Initizalize()
+        Assert.Equal(AppDomain.CurrentDomain.BaseDirectory, CApplicationManager.DataDirectory)
+    End Sub
+
+    <Fact>
     Public Sub Registry_GivesConnectionsAndStoredVersionsByName()
         Sql(DbFile("sms_pro_system"), "UPDATE version SET patch = 4")
         Dim manager As New CDatabaseManager()
         manager.Init("", "")
 
-        Using conn = manager.GetConnection("system")
-            conn.Open()
-            Assert.Equal(ConnectionState.Open, conn.State)
-        End Using
+        Dim conn = manager.GetConnection("system")
+        conn.Open()
+        Assert.Equal(ConnectionState.Open, conn.State)
+        conn.Close()
         Assert.Contains(Folder & "\sms_pro_system.accdb", manager.GetConnectionString("system"))
         Assert.Equal("1.0.0.4", manager.GetStr("system"))
         Assert.Equal("1.0.0.27", manager.GetStr("rechnung"))
@@ -29,39 +37,35 @@ Public Class RegistryTests
     <Fact>
     Public Sub UnlockConnection_KeepsAConnectionThatOpens()
         Dim db As CDatabase = CDatabaseManager.Create().DbList.First(Function(d) d.InternalName = "rechnung")
-        Using conn = db.GetConnection()
-            db.UnlockConnection(conn)
-            conn.Open()
-            Assert.Equal(ConnectionState.Open, conn.State)
-        End Using
+        Dim conn = db.GetConnection()
+        db.UnlockConnection(conn)
+        conn.Open()
+        Assert.Equal(ConnectionState.Open, conn.State)
+        conn.Close()
     End Sub
 
     <Fact>
     Public Sub Version_ReadsUpdatesAndCompares()
-        Using conn = CDatabaseManager.Create().GetConnection("artikel")
-            Dim version As New CVersion(conn)
-            Assert.Equal("1.0.0.5", version.Str)
-            Assert.Equal(1005, version.Int)
+        Dim conn = CDatabaseManager.Create().GetConnection("artikel")
+        Dim version As New CVersion(conn)
+        Assert.Equal("1.0.0.5", version.Str)
+        Assert.Equal(1005, version.Int)
 
-            version.IncMinor()
-            Assert.True(version.UpdateVersion())
-            Assert.Equal("1.0.1.0", New CVersion(conn).Str)
+        version.IncMinor()
+        Assert.True(version.UpdateVersion())
+        Assert.Equal("1.0.1.0", New CVersion(conn).Str)
 
-            Assert.Equal(0, version.Equal("1.0.1.0"))
-            Assert.Equal(1, version.Equal("1.0.1.1"))
-            Assert.Equal(-1, version.Equal("1.0.0.9"))
-            Assert.Equal(-1, version.Equal("1.0.1"))
-            Assert.Equal(-1, version.Equal(""))
-        End Using
+        Assert.Equal(0, version.Equal("1.0.1.0"))
+        Assert.Equal(1, version.Equal("1.0.1.1"))
+        Assert.Equal(-1, version.Equal("1.0.0.9"))
+        Assert.Equal(-1, version.Equal("1.0.1"))
+        Assert.Equal(-1, version.Equal(""))
     End Sub
 
     <Fact>
     Public Sub Version_CreatesTheRowWhenTheTableHasNone()
         Sql(DbFile("sms_pro_service"), "DELETE FROM version")
-        Using conn = CDatabaseManager.Create().GetConnection("service")
-            Dim version As New CVersion(conn)
-            Assert.Equal("1.0.0.0", version.Str)
-        End Using
+        Assert.Equal("1.0.0.0", New CVersion(CDatabaseManager.Create().GetConnection("service")).Str)
         Assert.Equal("1.0.0.0", Sql(DbFile("sms_pro_service"), "SELECT main || '.' || major || '.' || minor || '.' || patch FROM version"))
     End Sub
 
