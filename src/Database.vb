@@ -221,7 +221,7 @@ Public NotInheritable Class CDatabase
 
     Friend ReadOnly Property Str As String
         Get
-            If _Version Is Nothing Then _Version = New CVersion(GetConnection())
+            _Version = New CVersion(GetConnection())
             Return _Version.Str
         End Get
     End Property
