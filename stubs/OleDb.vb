@@ -100,7 +100,7 @@ Namespace Global.System.Data.OleDb
             columns.Columns.Add("COLUMN_NAME")
             columns.Columns.Add("DATA_TYPE", GetType(Integer))
             For Each row As DataRow In TableInfo(restrictionValues(2)).Rows
-                If restrictionValues.Length < 4 OrElse restrictionValues(3) Is Nothing OrElse restrictionValues(3) = row("name") Then
+                If restrictionValues(3) Is Nothing OrElse restrictionValues(3) = row("name") Then
                     columns.Rows.Add(row("name"), OleDbTypeOf(row("type")))
                 End If
             Next
