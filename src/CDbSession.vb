@@ -294,8 +294,9 @@ Public Class CDbSession
 
         Dim hasRows As Boolean
 
-        ' A DBConcurrencyException is recorded and the command is tried again, up to three
-        ' attempts in all; exceptions other than OleDbException are rethrown at once.
+        ' A DBConcurrencyException or OleDbException is recorded and the command is tried again, up
+        ' to three attempts in all, and an OleDbException on the last one is rethrown; other
+        ' exceptions are rethrown at once.
         For i As Integer = 3 To 1 Step -1
             ' Try to execute the command up to predefined retry times
             Try
@@ -331,7 +332,7 @@ Public Class CDbSession
                 hasError = True
                 errMessage = dbe.Message
                 errCode = dbe.ErrorCode
-                If i = 0 Then
+                If i = 1 Then
                     Throw dbe
                 End If
             Catch exc As Exception
@@ -889,7 +890,6 @@ Public Class CDbSession
         OpenConnection()
 
         dataTable = connection.GetOleDbSchemaTable(OleDbSchemaGuid.Primary_Keys, pattern)
-        Dim x As String = dataTable.Rows(0).ItemArray(3).ToString
         For rowCount As Integer = 0 To dataTable.Rows.Count - 1
             col = dataTable.Rows(rowCount).Item("COLUMN_NAME")
             colList.Add(col)
@@ -955,6 +955,8 @@ Public Class CDbSession
                     coltype = DbType.Currency
                 Case OleDbType.Single
                     coltype = DbType.Single
+                Case OleDbType.Double
+                    coltype = DbType.Double
 
             End Select
             columnTypes.Add(colName, coltype)
@@ -1051,6 +1053,8 @@ Public Class CDbSession
             FinishSelect()
             CloseConnection()
         Catch exc As Exception
+            AbortSelect()
+            CloseConnection()
             ok = False
         End Try
 
@@ -1193,6 +1197,8 @@ Public Class CDbSession
 
             End If
         Catch exc As Exception
+            AbortSelect()
+            CloseConnection()
             ok = False
         End Try
 
@@ -1282,6 +1288,7 @@ Public Class CDbSession
             CloseConnection()
         Catch exc As Exception
             ok = False
+            AbortSelect()
             CloseConnection()
         End Try
 
@@ -1302,6 +1309,7 @@ Public Class CDbSession
             CloseConnection()
         Catch exc As Exception
             ok = False
+            AbortSelect()
             CloseConnection()
         End Try
 
@@ -1322,6 +1330,7 @@ Public Class CDbSession
             CloseConnection()
         Catch exc As Exception
             ok = False
+            AbortSelect()
             CloseConnection()
         End Try
 
@@ -1351,6 +1360,7 @@ Public Class CDbSession
 
         Catch exc As Exception
             ok = False
+            AbortSelect()
             CloseConnection()
         End Try
         Return ok
@@ -1480,6 +1490,8 @@ Public Class CDbSession
                 CloseConnection()
             End If
         Catch exc As Exception
+            AbortSelect()
+            CloseConnection()
             ok = False
         End Try
 

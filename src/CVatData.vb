@@ -218,8 +218,7 @@ Public Class CVatData
                 If (.ExecuteSelect = True) Then
                     res = New CVatData()
                     While (.Read) = True
-                        res.vatDefault = .Value("default", DbType.Boolean)
-                        If (res.vatDefault) Then
+                        If (.Value("default", DbType.Boolean)) Then
                             res.readData(_session)
                         End If
                     End While

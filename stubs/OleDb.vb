@@ -173,10 +173,14 @@ Namespace Global.System.Data.OleDb
             Return sql
         End Function
 
+        Friend Const RebuildEnd As String = "RELEASE rebuild; PRAGMA legacy_alter_table = OFF"
+
         ''' <summary>
         ''' Changes a table's columns by the procedure SQLite documents for schema changes that its ALTER
         ''' TABLE lacks: a new table with the changed columns takes the rows of the columns that stay,
-        ''' replaces the old one under its name, and gets its indexes and triggers back.
+        ''' replaces the old one under its name, and gets its indexes and triggers back. The steps run
+        ''' under a savepoint, which Run rolls back when one fails, so a refused change leaves the table
+        ''' as it was.
         ''' </summary>
         Private Function Rebuild(table As String, operation As String, definition As String) As String
             Dim create As DataTable = Query("SELECT sql FROM sqlite_master WHERE type = 'table' AND name = ?", table)
@@ -200,14 +204,15 @@ Namespace Global.System.Data.OleDb
             Dim kept As String = String.Join(", ", oldNames.Where(Function(n) columns.Exists(Function(c) String.Equals(ColumnName(c), n, StringComparison.OrdinalIgnoreCase))).Select(Function(n) "[" & n & "]"))
             Dim steps As New List(Of String) From {
                 "PRAGMA legacy_alter_table = ON",
+                "SAVEPOINT rebuild",
                 String.Format("CREATE TABLE [{0}_rebuilt] ({1})", table, String.Join(", ", columns)),
                 String.Format("INSERT INTO [{0}_rebuilt] ({1}) SELECT {1} FROM [{0}]", table, kept),
                 String.Format("DROP TABLE [{0}]", table),
-                String.Format("ALTER TABLE [{0}_rebuilt] RENAME TO [{0}]", table),
-                "PRAGMA legacy_alter_table = OFF"}
+                String.Format("ALTER TABLE [{0}_rebuilt] RENAME TO [{0}]", table)}
             For Each row As DataRow In Query("SELECT sql FROM sqlite_master WHERE type IN ('index', 'trigger') AND tbl_name = ? AND sql IS NOT NULL", table).Rows
                 steps.Add(row(0))
             Next
+            steps.Add(RebuildEnd)
             Return String.Join("; ", steps)
         End Function
 
@@ -348,6 +353,11 @@ Namespace Global.System.Data.OleDb
                 Next
                 Return execute(command)
             Catch ex As SqliteException
+                If command IsNot Nothing AndAlso command.CommandText.Contains(OleDbConnection.RebuildEnd) Then
+                    Using undo As New SqliteCommand("ROLLBACK TO rebuild; " & OleDbConnection.RebuildEnd, connection.Sqlite)
+                        undo.ExecuteNonQuery()
+                    End Using
+                End If
                 Throw New OleDbException(ex.Message, ex)
             End Try
         End Function

@@ -69,6 +69,8 @@ Public Class ConfigurationTests
         Assert.Equal({"Firmenname", "Filialnummer", "Drucker", "Belegdrucker"}, keys)
         Assert.Equal(4, CConfiguration.retrieveList("key'").Count)
         Assert.False(CConfiguration._hasError)
+        CConfiguration.retrieveList("rang")
+        Assert.True(CConfiguration._hasError)
     End Sub
 
 End Class

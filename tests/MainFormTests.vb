@@ -108,6 +108,19 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub StartWithPriceChange_WithoutTheServicesTable_ReportsTheError()
+        Sql(DbFile("sms_pro_service"), "DROP TABLE dienstleistung")
+        Dim form As MainForm = Open()
+
+        Dim texts As List(Of String) = Start(form, True, DialogResult.OK)
+
+        Assert.Equal(2, texts.Count)
+        Assert.Contains("Fehler bei der Änderung der MwSt.", texts(1))
+        Assert.False(form.IsDisposed)
+        form.Close()
+    End Sub
+
+    <Fact>
     Public Sub Start_WhileCalrodexRuns_AsksToCloseItAndChangesNothing()
         Dim before As String = State()
         Dim fake As String = IO.Path.Combine(Folder, "calrodex")

@@ -36,7 +36,9 @@ Public Class RecordTests
 
     <Fact>
     Public Sub Vat_IsFoundByDefaultAndByValue()
-        Assert.Equal(1, CVatData.retrieveDefaultVAT().id)
+        Dim standard As CVatData = CVatData.retrieveDefaultVAT()
+        Assert.Equal(1, standard.id)
+        Assert.True(standard.vatDefault)
         Assert.Equal("8300", CVatData.retrieveByValue(7).accountIncome)
         Assert.Equal(0, CVatData.retrieveByValue(12).id)
         Assert.Equal(2, CVatData.GetVATid(7))
@@ -89,6 +91,8 @@ Public Class RecordTests
         Assert.Equal({"id", "key", "group_name", "type_id", "value_int", "value_bool", "value_string", "value_double"}, cfg.GetColumnNames())
         Assert.Equal(10, CDbSessionObject.InternalCount("skr", CSkrData._session))
 
+        cfg.delete("konfiguration")
+        Assert.True(cfg.hasError)
         cfg.delete()
         Assert.False(cfg.hasError)
         Dim gone As New CConfiguration(2)

@@ -40,6 +40,7 @@ Public Class SessionTests
     Public Sub Lookup_OfAMissingTable_IsNothingAndTheSessionGoesOn()
         Dim s As New CDbSession("system")
         Assert.Null(s.GetLookupList("steuer", "id", "bezeichnung"))
+        Assert.Equal(0, s.UpdateLookup("farbtoene", 3, "Rot"))
         Assert.Equal(5, s.AddNewLookup("mwst_satz", "0%"))
         Assert.Equal("0%", Sql(DbFile("sms_pro_system"), "SELECT bezeichnung FROM mwst_satz WHERE id = 5"))
     End Sub
@@ -71,16 +72,18 @@ Public Class SessionTests
         Assert.False(s.hasError)
         Assert.Equal(0L, Sql(DbFile("sms_pro_system"), "SELECT sum(vat) FROM skr WHERE kontenrahmen = 'SKR04'"))
 
-        s.ExecuteSQL("UPDATE steuer SET vat=0")
+        Assert.False(s.ExecuteSQL("UPDATE steuer SET vat=0"))
         Assert.True(s.hasError)
         Assert.Contains("steuer", s.errMessage)
     End Sub
 
     <Fact>
     Public Sub Transaction_IsFinishedOrRolledBack()
+        Sql(DbFile("sms_pro_system"), "CREATE INDEX konto_index ON skr (konto)")
         Dim s As New CDbSession("system")
         s.Begin()
         s.ExecuteSQL("UPDATE skr SET vat=1 WHERE konto='1000'")
+        Assert.False(s.DeleteColumnFromTable("skr", "konto"))
         s.ExecuteSQL("UPDATE skr SET vat=2 WHERE konto='1600'")
         s.Finish()
         Assert.Equal(3L, Sql(DbFile("sms_pro_system"), "SELECT sum(vat) FROM skr WHERE konto IN ('1000', '1600')"))
@@ -139,11 +142,34 @@ Public Class SessionTests
     End Sub
 
     <Fact>
+    Public Sub SchemaChanges_ThatTheEngineRefuses_GiveFalseAndLeaveTheFileAsItWas()
+        Dim file As String = DbFile("sms_pro_system")
+        Sql(file, "CREATE INDEX konto_index ON skr (konto); CREATE VIEW konten AS SELECT konto FROM skr")
+        Const schema As String = "SELECT group_concat(sql, ' ') FROM sqlite_master"
+        Dim before As Object = Sql(file, schema)
+        Dim s As New CDbSession("system")
+
+        Assert.False(s.SetColumnSize("skr", "nummer", 20))
+        Assert.False(s.DeleteColumnFromTable("skr", "konto"))
+        Assert.False(s.AddQuery("salden", "SELECT FROM skr"))
+        Assert.False(s.ChangeQuery("konten", "SELECT FROM skr"))
+        Assert.False(s.RemoveQuery("salden"))
+        Assert.False(s.AddTable("kunde", "id COUNTER, id TEXT(5)"))
+        Assert.False(s.DeleteTable("konten"))
+
+        Assert.Equal(before, Sql(file, schema))
+        Assert.Equal(10L, Sql(file, "SELECT count(konto) FROM skr"))
+        Assert.True(s.ExecuteSQL("UPDATE skr SET vat=1 WHERE konto='1000'"))
+        Assert.Equal(1L, Sql(file, "UPDATE skr SET vat=2 WHERE konto='1600'; SELECT vat FROM skr WHERE konto='1000'"))
+    End Sub
+
+    <Fact>
     Public Sub ColumnTypes_AreReadAsDbTypesAndNamedInAccessSql()
         Dim s As New CDbSession("system")
         Assert.Equal(DbType.Int32, s.GetTableColType("skr", "vat"))
         Assert.Equal(DbType.AnsiString, s.GetTableColType("skr", "konto"))
         Assert.Equal(DbType.Boolean, s.GetTableColType("skr", "einnahme"))
+        Assert.Equal(DbType.Double, s.GetTableColType("mwst_satz", "value"))
         Assert.Equal("LONG", s.GetTableColName(DbType.Int32))
         Assert.Equal("SHORT", s.GetTableColName(DbType.Byte))
         Assert.Equal("", s.GetTableColName(DbType.Guid))
@@ -159,6 +185,7 @@ Public Class SessionTests
 
         Assert.True(s.AddTable("lager", {New ADOX.Column() With {.Name = "ort", .DefinedSize = 30}, New ADOX.Column() With {.Name = "fach"}}))
         Assert.Equal("TEXT(30)", Column("sms_pro_system", "lager", "ort"))
+        Assert.Empty(s.GetPrimaryKeyCols("lager"))
         Assert.True(s.RenameTable("lager", "lagerort"))
         Assert.True(s.RenameColumn("lagerort", "fach", "regal"))
         Assert.False(s.ExistTable("lager"))
