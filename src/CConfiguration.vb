@@ -373,11 +373,11 @@ Public Class CConfiguration
             Case GetType(Boolean)
                 cfg_.valueBool = localvalue
                 cfg_.typeId = CProfileValueType.type_boolean
-            ' Written as text in dd.MM.yyyy, the format the generic getter parses. typeId keeps
-            ' its current value.
+            ' Written as text in dd.MM.yyyy, the format the generic getter parses.
             Case GetType(DateTime)
                 Dim dvalue As DateTime = localvalue
                 cfg_.valueString = dvalue.ToString("dd.MM.yyyy")
+                cfg_.typeId = CProfileValueType.type_string
             Case Else
                 cfg_.valueString = localvalue
                 cfg_.typeId = CProfileValueType.type_string

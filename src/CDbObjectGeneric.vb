@@ -216,6 +216,8 @@ Public MustInherit Class CDbObjectGeneric
         ' finishes the select; inside an outer select, the commit and close are left to that
         ' caller.
         Dim finish As Boolean = IIf(transaction Is Nothing, True, False)
+        Dim outerCmd As OleDbCommand = cmd
+        Dim outerReader As OleDbDataReader = dataReader
         PrepareSelect("SELECT Max(" & columnName & ") as maxi FROM " & tablename)
         If ExecuteSelect() Then
             Read()
@@ -223,7 +225,17 @@ Public MustInherit Class CDbObjectGeneric
             ' Max over an empty table gives NULL, which is returned as 0.
             If maxId Is DBNull.Value Then maxId = 0
         End If
-        If finish Then FinishSelect()
+        If finish Then
+            FinishSelect()
+        Else
+            ' Only this call's reader, command and depth level are undone, and the outer select
+            ' gets its own command and reader back.
+            dataReader.Close()
+            cmd.Dispose()
+            EndNested()
+            cmd = outerCmd
+            dataReader = outerReader
+        End If
         Return maxId
     End Function
 
@@ -296,7 +308,7 @@ Public MustInherit Class CDbObjectGeneric
                 count += 1
             End While
         End If
-        dataReader.Close()
+        If dataReader IsNot Nothing Then dataReader.Close()
         Return count
     End Function
 
@@ -507,9 +519,9 @@ Public MustInherit Class CDbObjectGeneric
             Me.PrepareSelect("UPDATE [" & table & "] SET " & colName & "=@p1 WHERE " & colNameOfId & "=@p2")
             ' A missing date is sent as DBNull so the column is set to NULL.
             If tt = DbType.DateTime AndAlso myValue Is Nothing Then
-                AddParam("p1", Convert.DBNull, getDbType(tt))
+                AddParam("p1", Convert.DBNull, tt)
             Else
-                AddParam("p1", myValue, getDbType(tt), , OleDbType.Error, ParameterDirection.Input, True)
+                AddParam("p1", myValue, tt, , OleDbType.Error, ParameterDirection.Input, True)
             End If
             AddParam("p2", id, DbType.Int32, , OleDbType.Error, ParameterDirection.Input, True)
             ExecuteSelect()

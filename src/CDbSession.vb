@@ -583,9 +583,9 @@ Public Class CDbSession
 
             ' Workaround for DateTime Problems in old bak Files
             If coltype = DbType.DateTime And myValue Is Nothing Then
-                AddParam("p1", System.Convert.DBNull, getDbType(CStr(coltype)))
+                AddParam("p1", System.Convert.DBNull, coltype)
             Else
-                AddParam("p1", myValue, getDbType(CStr(coltype)))
+                AddParam("p1", myValue, coltype)
             End If
 
             AddParam("p2", id, DbType.Int32)
@@ -957,6 +957,8 @@ Public Class CDbSession
                     coltype = DbType.Single
                 Case OleDbType.Double
                     coltype = DbType.Double
+                Case Else
+                    coltype = DbType.AnsiString
 
             End Select
             columnTypes.Add(colName, coltype)

@@ -220,7 +220,7 @@ Public MustInherit Class CDbSessionObject
             Dim sep As String = ""
             Dim value As Object = Nothing
             For Each name As String In cols
-                value = GetValue(name).ToString
+                value = GetValue(name)
                 If value IsNot Nothing Then res &= (sep & value.ToString) Else res &= sep
                 If sep = "" Then sep = separator
             Next
@@ -256,14 +256,15 @@ Public MustInherit Class CDbSessionObject
                     Case DbType.Boolean
                         Dim help As Boolean = GetBool(value)
                     Case DbType.Byte
-                        Dim help As Byte = CByte(IIf(value <> "", CByte(value), 0))
+                        Dim help As Byte = CByte(If(value <> "", CByte(value), 0))
                     Case DbType.AnsiString
                         Dim help As String = value
                     Case DbType.Currency, DbType.Single
-                        Dim help As Single = CType(IIf(value <> "", CSng(value), 0), Single)
+                        Dim help As Single = CType(If(value <> "", CSng(value), 0), Single)
                 End Select
                 SetValue(name, value)
             Next
+            res = True
         End If
         Return res
     End Function
@@ -323,11 +324,11 @@ Public MustInherit Class CDbSessionObject
                     Case DbType.Boolean
                         res = GetBool(value)
                     Case DbType.Byte
-                        res = IIf(value <> "", CByte(value), 0)
+                        res = If(value <> "", CByte(value), 0)
                     Case DbType.AnsiString
                         res = value
                     Case DbType.Currency, DbType.Single
-                        res = IIf(value <> "", CSng(value), 0)
+                        res = If(value <> "", CSng(value), 0)
                 End Select
                 SetValue(name, res)
             End If
@@ -373,6 +374,7 @@ Public MustInherit Class CDbSessionObject
 
     Protected Function GetTransientId() As Integer
         id = CInt(Rnd() * -65535)
+        Return id
     End Function
 
 #End Region ' Utils

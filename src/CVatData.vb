@@ -254,6 +254,8 @@ Public Class CVatData
                 .AbortSelect
                 _hasError = True
                 _errMessage = exc.Message
+                res.hasError = True
+                res.errMessage = exc.Message
             End Try
         End With
         Return res

@@ -60,15 +60,15 @@ Partial Public Class CVersion
 
     Public Property Int As Integer
         Get
-            Return (main * 1000 + major * 100 + minor * 10 + patch)
+            Return Hash(main, major, minor, patch)
         End Get
         Set(value As Integer)
-            main = (value \ 1000)
-            value -= main * 1000
-            major = (value \ 100)
-            value -= major * 100
-            minor = (value \ 10)
-            patch = value - minor * 10
+            main = (value \ 100000000)
+            value -= main * 100000000
+            major = (value \ 1000000)
+            value -= major * 1000000
+            minor = (value \ 1000)
+            patch = value - minor * 1000
         End Set
     End Property
 
@@ -83,11 +83,10 @@ Partial Public Class CVersion
         connection = _connection
         transaction = _transaction
         Me.Initialize()
-        Me.RetrieveVersion()
-        ' If no usable row was read, main is set to 1 and a new row is inserted. major, minor and
-        ' patch keep the values read, which are 0 when no row exists. When the insert fails,
-        ' Initialize zeroes everything again.
-        If Me.IsCorrect = False Then
+        ' If the table was read but no usable row was found, main is set to 1 and a new row is
+        ' inserted. major, minor and patch keep the values read, which are 0 when no row exists.
+        ' When the insert fails, Initialize zeroes everything again.
+        If Me.RetrieveVersion() AndAlso Me.IsCorrect = False Then
             main = 1
             Me.CreateVersion()
         End If

@@ -97,8 +97,8 @@ Public Class CDbAdoxSession
 	''' <returns>true, if successful</returns>
 	Public Function AllowColumnZero(ByVal tablename As String, ByVal columname As String) As Boolean
 		Dim retValue As Boolean = True
-		' On any failure the message goes to _errMsg and false is returned. The close call is
-		' then skipped, so the connection stays open until a later close.
+		' On any failure the message goes to _errMsg, the connection is closed and false is
+		' returned.
 		Try
 			OpenConnection()
 			Dim table As New ADOX.Table
@@ -112,6 +112,7 @@ Public Class CDbAdoxSession
 		Catch ex As Exception
 			retValue = False
 			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function
@@ -136,6 +137,7 @@ Public Class CDbAdoxSession
 		Catch ex As Exception
 			retValue = False
 			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function
@@ -175,6 +177,7 @@ Public Class CDbAdoxSession
 		Catch ex As Exception
 			retValue = False
 			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function
@@ -199,6 +202,7 @@ Public Class CDbAdoxSession
 		Catch ex As Exception
 			retValue = False
 			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function
@@ -224,6 +228,8 @@ Public Class CDbAdoxSession
 			CloseConnection()
 		Catch ex As Exception
 			retValue = False
+			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function
@@ -246,6 +252,7 @@ Public Class CDbAdoxSession
 		Catch ex As Exception
 			retValue = False
 			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function
@@ -270,6 +277,7 @@ Public Class CDbAdoxSession
 		Catch ex As Exception
 			retValue = False
 			_errMsg = ex.Message
+			CloseConnection()
 		End Try
 		Return retValue
 	End Function

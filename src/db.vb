@@ -270,8 +270,6 @@ Public Class CSkrData
 		clear()
 		account = _account
 		accountFrame = _accountFrame
-		' The lookup uses the account only. accountFrame does not filter the query, and
-		' readData overwrites it with the stored value when a row is found.
 		retrieve()
 		Me.GetTransientId()
 	End Sub
@@ -311,7 +309,7 @@ Public Class CSkrData
 			sess.AddParam("kontenrahmen", accountFrame, DbType.AnsiString, DataRowVersion.Current, OleDbType.Error, ParameterDirection.Input, True, 2)
 			sess.AddParam("auswahl", specialChoice, DbType.Boolean, DataRowVersion.Current, OleDbType.Error, ParameterDirection.Input, True, 2)
 			sess.AddParam("funktion", 0, DbType.Int32, DataRowVersion.Current, OleDbType.Error, ParameterDirection.Input, True, 2)
-			sess.AddParam("vatset", 0, DbType.Int32, DataRowVersion.Current, OleDbType.Error, ParameterDirection.Input, True, 2)
+			sess.AddParam("vatset", vatset, DbType.Int32, DataRowVersion.Current, OleDbType.Error, ParameterDirection.Input, True, 2)
 			sess.ExecuteSelect()
 			' The id is fetched before FinishSelect, while the insert's session is still
 			' active.
@@ -349,10 +347,11 @@ Public Class CSkrData
 		Me.hasError = False
 		Dim sess As CDbSession = Me.session
 		Try
-			sess.PrepareSelect("SELECT * FROM skr WHERE (konto=@param)")
-			' Only the first matching row is read; further rows with the same account are
-			' ignored. If no row matches, the fields keep their cleared values.
+			sess.PrepareSelect("SELECT * FROM skr WHERE (konto=@param) AND (kontenrahmen=@p2)")
+			' Only the first row of the account in its frame is read. If no row matches, the
+			' fields keep their cleared values.
 			sess.AddParam("konto", account, DbType.AnsiString, DataRowVersion.Original, OleDbType.Error, ParameterDirection.Input, True, 2)
+			sess.AddParam("kontenrahmen", accountFrame, DbType.AnsiString, DataRowVersion.Original, OleDbType.Error, ParameterDirection.Input, True, 2)
 			If sess.ExecuteSelect() Then
 				If sess.Read() Then
 					Me.readData(Me.session)

@@ -346,9 +346,11 @@ Namespace Global.System.Data.OleDb
                 Dispose()
                 command = New SqliteCommand(connection.Translate(sql), connection.Sqlite)
                 For Each p As OleDbParameter In Parameters
-                    ' SQLite keeps no decimals: they are bound as Double.
+                    ' SQLite keeps no decimals: they are bound as Double. A text parameter gets its
+                    ' value as text, as OLE DB converts a value to its parameter's type.
                     Dim v As Object = If(p.Value, DBNull.Value)
                     If TypeOf v Is Decimal Then v = CDbl(v)
+                    If p.DbType = DbType.AnsiString AndAlso v IsNot DBNull.Value Then v = Convert.ToString(v)
                     command.Parameters.Add(New SqliteParameter() With {.Value = v})
                 Next
                 Return execute(command)

@@ -43,6 +43,10 @@ Public Class RecordTests
         Assert.Equal(0, CVatData.retrieveByValue(12).id)
         Assert.Equal(2, CVatData.GetVATid(7))
         Assert.Equal(0, CVatData.GetVATid(12))
+
+        Sql(DbFile("sms_pro_system"), "ALTER TABLE mwst_satz RENAME COLUMN income TO einnahme")
+        Assert.True(CVatData.retrieveByValue(7).hasError)
+        Assert.Equal(0, CVatData.GetVATid(7))
     End Sub
 
     <Fact>
@@ -63,10 +67,14 @@ Public Class RecordTests
         Assert.Equal("SKR03", account.accountFrame)
         Assert.True(account.incomeYN)
 
-        Dim cash As New CSkrData() With {.account = "1200", .accountName = "Bank", .accountFrame = "SKR03"}
+        Dim cash As New CSkrData() With {.account = "1600", .accountName = "Bank", .accountFrame = "SKR03", .vatset = 1}
         cash.insert()
         Assert.False(cash.hasError)
         Assert.Equal(11, cash.id)
+        Dim stored As New CSkrData("1600", "SKR03")
+        Assert.Equal("Bank", stored.accountName)
+        Assert.Equal(1, stored.vatset)
+        Assert.Equal("Kasse", New CSkrData("1600", "SKR04").accountName)
         Assert.Equal(6, CSkrData.retrieveList("SKR03").Count)
         Assert.Equal(11, CSkrData.retrieveList().Count)
     End Sub
@@ -99,6 +107,19 @@ Public Class RecordTests
         Assert.False(gone.IsPersistent())
         Assert.Equal("", gone.key)
         Assert.False(New CSkrData().IsPersistent())
+    End Sub
+
+    <Fact>
+    Public Sub Record_TakesEmptyNumbersAsZero()
+        Sql(DbFile("sms_pro_credit"), "ALTER TABLE skr ADD COLUMN stufe BYTE; ALTER TABLE skr ADD COLUMN rabatt SINGLE")
+        CSkrData.ConnectToSession(New CDbSession("rechnung"))
+        Try
+            Dim account As New CSkrData()
+            account.SetDataAsAssigns("stufe=;rabatt=")
+            account.SetDataAsCSV("stufe;rabatt", ";")
+        Finally
+            CSkrData.DisconnectFromSession()
+        End Try
     End Sub
 
 End Class

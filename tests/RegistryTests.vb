@@ -49,7 +49,7 @@ Public Class RegistryTests
         Dim conn = CDatabaseManager.Create().GetConnection("artikel")
         Dim version As New CVersion(conn)
         Assert.Equal("1.0.0.5", version.Str)
-        Assert.Equal(1005, version.Int)
+        Assert.Equal(100000005, version.Int)
 
         version.IncMinor()
         Assert.True(version.UpdateVersion())
@@ -82,7 +82,9 @@ Public Class RegistryTests
         Assert.Equal("2.0.0.0", version.Str)
         version.Str = "3.1"
         Assert.Equal("2.0.0.0", version.Str)
-        Assert.Equal("1.2.3.4", New CVersion(1234).Str)
+        Assert.Equal("1.2.3.4", New CVersion(102003004).Str)
+        Assert.Equal("1.0.0.27", New CVersion(New CVersion("1.0.0.27").Int).Str)
+        Assert.True(New CVersion("1.0.0.27").Int < New CVersion("1.0.1.0").Int)
     End Sub
 
     <Fact>
@@ -93,7 +95,7 @@ Public Class RegistryTests
         Assert.Equal("callaLor", info.name)
         Assert.Equal(New Date(2020, 7, 1), info.datum)
         Assert.Equal("MwSt", info.description)
-        Assert.Equal(1005, info.versionObj.Int)
+        Assert.Equal(100000005, info.versionObj.Int)
         Assert.Equal("1.0.0.3", info.neededVersionObj.Str)
 
         Dim shortLine As New CUpdateInfo("callaLor;1.0.0.5")

@@ -47,6 +47,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub Rows_AreCountedReadAndUpdated()
+        Sql(DbFile("sms_pro_credit"), "ALTER TABLE skr ADD COLUMN geaendert DATETIME")
         Dim s As New CDbSession("rechnung")
         Assert.Equal(10, s.Count("skr"))
         Assert.Equal(0, s.Count("steuer"))
@@ -55,6 +56,8 @@ Public Class SessionTests
         Assert.Equal("Umsatz 19%", s.GetColumnByName("skr", 2, "id", "kontoname"))
         Assert.Equal(19, s.GetColumnByName("skr", 2, "id", "vat"))
         Assert.Null(s.GetColumnByName("skr", 99, "id", "kontoname"))
+        s.UpdateValueByName("skr", 2, "id", "geaendert", New Date(2020, 7, 1))
+        Assert.Equal(New Date(2020, 7, 1), s.GetColumnByName("skr", 2, "id", "geaendert"))
 
         Dim row As DataTable = New DataTable()
         For Each name As String In s.GetTableCols("skr")
@@ -165,11 +168,13 @@ Public Class SessionTests
 
     <Fact>
     Public Sub ColumnTypes_AreReadAsDbTypesAndNamedInAccessSql()
+        Sql(DbFile("sms_pro_system"), "ALTER TABLE skr ADD COLUMN kennung GUID")
         Dim s As New CDbSession("system")
         Assert.Equal(DbType.Int32, s.GetTableColType("skr", "vat"))
         Assert.Equal(DbType.AnsiString, s.GetTableColType("skr", "konto"))
         Assert.Equal(DbType.Boolean, s.GetTableColType("skr", "einnahme"))
         Assert.Equal(DbType.Double, s.GetTableColType("mwst_satz", "value"))
+        Assert.Equal(DbType.AnsiString, s.GetTableColType("skr", "kennung"))
         Assert.Equal("LONG", s.GetTableColName(DbType.Int32))
         Assert.Equal("SHORT", s.GetTableColName(DbType.Byte))
         Assert.Equal("", s.GetTableColName(DbType.Guid))
