@@ -7,7 +7,7 @@ Public Class CApplicationManager
     ''' Keeps a DataDirectory that the AppDomain already has, otherwise sets it to the program's own
     ''' folder.
     ''' </summary>
-    Public Shared Sub Initizalize()
+    Public Shared Sub Initialize()
         If AppDomain.CurrentDomain.GetData("DataDirectory") Is Nothing Then
             AppDomain.CurrentDomain.SetData("DataDirectory", AppDomain.CurrentDomain.BaseDirectory)
         End If

@@ -83,7 +83,7 @@ Public Class CConfiguration
     ''' Loads only once. If the read returns Nothing, typeDict stays Nothing and a later call tries
     ''' again. Duplicate descriptions make Add throw.
     ''' </summary>
-    Public Shared Sub InitLulist()
+    Public Shared Sub InitLookupList()
         If (typeDict Is Nothing) Then
             ' same table accessible for that list
             Dim sess As CDbSession = New CDbSession("config")
@@ -401,7 +401,7 @@ Public Class CConfiguration
 
     ''' <summary>
     ''' The type id comes from typeDict, matched on the .NET type name such as "Int32" or "Double".
-    ''' InitLulist must have filled typeDict first. Any type without an entry throws
+    ''' InitLookupList must have filled typeDict first. Any type without an entry throws
     ''' NullReferenceException.
     ''' </summary>
     Public Shared Sub SysSetProfile(name As String, value As Object, Optional groupName As String = "")

@@ -48,12 +48,12 @@ Partial Public Class CVersion
             ' Only a string with exactly four dot-separated parts is applied; anything else leaves
             ' the parts unchanged. Val reads the leading number of each part, and a part without
             ' one becomes 0.
-            Dim sth As String() = value.Split("."c)
-            If (sth.Length = 4) Then
-                main = Val(sth(0))
-                major = Val(sth(1))
-                minor = Val(sth(2))
-                patch = Val(sth(3))
+            Dim parts As String() = value.Split("."c)
+            If (parts.Length = 4) Then
+                main = Val(parts(0))
+                major = Val(parts(1))
+                minor = Val(parts(2))
+                patch = Val(parts(3))
             End If
         End Set
     End Property
@@ -174,12 +174,12 @@ Partial Public Class CVersion
         Dim res As Integer = -1
 
         If (otherVersionString <> "") Then
-            Dim sth = otherVersionString.Split("."c)
-            If (sth.Length = 4) Then
-                Dim tmain As Integer = Val(sth(0))
-                Dim tmajor As Integer = Val(sth(1))
-                Dim tminor As Integer = Val(sth(2))
-                Dim tpatch As Integer = Val(sth(3))
+            Dim parts = otherVersionString.Split("."c)
+            If (parts.Length = 4) Then
+                Dim tmain As Integer = Val(parts(0))
+                Dim tmajor As Integer = Val(parts(1))
+                Dim tminor As Integer = Val(parts(2))
+                Dim tpatch As Integer = Val(parts(3))
                 If (tmain = main And tmajor = major And tminor = minor And tpatch = patch) Then
                     res = 0
                 ElseIf (Hash(tmain, tmajor, tminor, tpatch) > Hash(main, major, minor, patch)) Then

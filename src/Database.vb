@@ -56,7 +56,7 @@ Public NotInheritable Class CDatabaseManager
         Add(confDB)
         ' The type lookup is loaded first because SysSetProfile(name, Object) looks up type ids in
         ' it.
-        CConfiguration.InitLulist()
+        CConfiguration.InitLookupList()
         ' now some initial configurations must be read from the database
         CConfiguration.InitConfigCache()
     End Sub
@@ -171,14 +171,14 @@ Public NotInheritable Class CDatabase
     ''' </summary>
     Private ReadOnly Property pwd As String
         Get
-            Dim _pwd_UNPROTECETD As String = ""
+            Dim _pwd_UNPROTECTED As String = ""
 
             If __pwd <> String.Empty Then
                 Dim cw As New CCryptWrapper(Now.Year.ToString())
-                _pwd_UNPROTECETD = cw.DecryptData(__pwd)
+                _pwd_UNPROTECTED = cw.DecryptData(__pwd)
             End If
 
-            Return _pwd_UNPROTECETD
+            Return _pwd_UNPROTECTED
         End Get
     End Property
 
@@ -189,12 +189,12 @@ Public NotInheritable Class CDatabase
         _ConnectionString = _ConnectionString.Replace("|DataDirectory|", CApplicationManager.DataDirectory)
         Dim _builder As New System.Data.OleDb.OleDbConnectionStringBuilder(_ConnectionString)
 
-        Dim _pwd_UNPROTECETD As String = pwd
+        Dim _pwd_UNPROTECTED As String = pwd
 
-        If (_pwd_UNPROTECETD <> "") Then
+        If (_pwd_UNPROTECTED <> "") Then
             ' The builder sets the password as a separate key, so it is not spliced into the raw
             ' text.
-            _builder("Jet OLEDB:Database Password") = _pwd_UNPROTECETD
+            _builder("Jet OLEDB:Database Password") = _pwd_UNPROTECTED
         End If
 
         Dim conn As OleDb.OleDbConnection = New OleDb.OleDbConnection(_builder.ConnectionString)
@@ -209,10 +209,10 @@ Public NotInheritable Class CDatabase
     Public Sub UnlockConnection(ByRef con As OleDb.OleDbConnection)
         Dim _builder As New System.Data.OleDb.OleDbConnectionStringBuilder(con.ConnectionString)
 
-        Dim _pwd_UNPROTECETD As String = pwd
+        Dim _pwd_UNPROTECTED As String = pwd
 
-        If (_pwd_UNPROTECETD <> "") Then
-            _builder("Jet OLEDB:Database Password") = _pwd_UNPROTECETD
+        If (_pwd_UNPROTECTED <> "") Then
+            _builder("Jet OLEDB:Database Password") = _pwd_UNPROTECTED
         End If
 
         con.ConnectionString = _builder.ConnectionString
@@ -242,10 +242,10 @@ Public NotInheritable Class CDatabase
             If pwd <> "" Then
                 Dim _builder As New System.Data.OleDb.OleDbConnectionStringBuilder(_ConnectionString)
 
-                Dim _pwd_UNPROTECETD As String = pwd
+                Dim _pwd_UNPROTECTED As String = pwd
 
-                If (_pwd_UNPROTECETD <> "") Then
-                    _builder("Jet OLEDB:Database Password") = _pwd_UNPROTECETD
+                If (_pwd_UNPROTECTED <> "") Then
+                    _builder("Jet OLEDB:Database Password") = _pwd_UNPROTECTED
                 End If
 
                 Return _builder.ConnectionString

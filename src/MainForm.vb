@@ -11,7 +11,7 @@ Public Class MainForm
     Dim textAfterCorona As String
 
     Public Sub New()
-        CApplicationManager.Initizalize()
+        CApplicationManager.Initialize()
         textToCorona = "Bitte beenden Sie Calrodex, bevor Sie die Umstellung der MwSt starten." & vbNewLine & vbNewLine & "Die Corona MwSt/USt Umstellung in den Stammdaten wird durchgeführt, sobald Sie auf den START Button klicken. " & vbNewLine & vbNewLine & "Wenn Sie alle Preise (Service + Produkte) automatisch anpassen lassen möchten, wählen Sie 'Preislisten automatisch anpassen'. " & vbNewLine & vbNewLine & "Die neuen Bruttopreise sind dann beim nächsten Start von Calrodex verfügbar." & vbNewLine & vbNewLine & "Wenn Sie keine Preisänderung wollen, sondern lieber Ihren Kunden einen Rabatt beim Kassieren geben möchten, dann wählen Sie 'Keine Preisanpassung' aus."
         textAfterCorona = "Bitte beenden Sie Calrodex, bevor Sie die Umstellung der MwSt starten." & vbNewLine & vbNewLine & "Die Wiederherstellung der normalen MwSt/USt in den Stammdaten wird durchgeführt, sobald Sie auf den START Button klicken." & vbNewLine & vbNewLine & "Wenn die Preisliste von dieser App angepasst wurde, müssen Sie erneut 'Preislisten automatisch anpassen' auswählen, um Ihre alten Preise wiederzubekommen. Es können sich leichte Änderungen aufgrund von Rechenungenauigkeiten ergeben. Kontrollieren Sie daher bitte Ihre Preise nach der Umstellung."
         '
@@ -34,7 +34,7 @@ Public Class MainForm
 
     End Sub
 
-    Private Function UstUpdater(vatMin As Double, vatMinBefore As Double, vatMax As Double, vatMaxBefore As Double, acountFrame As String, changePriceLists As Boolean) As Boolean
+    Private Function UstUpdater(vatMin As Double, vatMinBefore As Double, vatMax As Double, vatMaxBefore As Double, accountFrame As String, changePriceLists As Boolean) As Boolean
         Dim result As Boolean = False
         Dim newBrutto19 As Double = 1.0 + vatMax / 100.0
         Dim newBrutto7 As Double = 1.0 + vatMin / 100.0
@@ -44,8 +44,8 @@ Public Class MainForm
         Dim enc As CultureInfo = New CultureInfo("en-US")
         Dim dbUpdate As CDbSession = CSkrData._session
         Try
-            dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMin, vatMinBefore, acountFrame))
-            dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMax, vatMaxBefore, acountFrame))
+            dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMin, vatMinBefore, accountFrame))
+            dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMax, vatMaxBefore, accountFrame))
             result = Not dbUpdate.hasError
         Catch ex As Exception
             result = False
@@ -53,12 +53,12 @@ Public Class MainForm
 
         dbUpdate = CVatData._session
         ' Update VAT Data Access
-        dbUpdate.ExecuteSQL(String.Format("UPDATE mwst_satz SET [value]={0}, [bezeichnung]='{0}%' WHERE [value]={1} and accountFrame='{2}'", vatMin, vatMinBefore, acountFrame))
-        dbUpdate.ExecuteSQL(String.Format("UPDATE mwst_satz SET [value]={0}, [bezeichnung]='{0}%' WHERE [value]={1} and accountFrame='{2}'", vatMax, vatMaxBefore, acountFrame))
+        dbUpdate.ExecuteSQL(String.Format("UPDATE mwst_satz SET [value]={0}, [bezeichnung]='{0}%' WHERE [value]={1} and accountFrame='{2}'", vatMin, vatMinBefore, accountFrame))
+        dbUpdate.ExecuteSQL(String.Format("UPDATE mwst_satz SET [value]={0}, [bezeichnung]='{0}%' WHERE [value]={1} and accountFrame='{2}'", vatMax, vatMaxBefore, accountFrame))
 
         ' Update VAT Skr Data Access
-        dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMin, vatMinBefore, acountFrame))
-        dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMax, vatMaxBefore, acountFrame))
+        dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMin, vatMinBefore, accountFrame))
+        dbUpdate.ExecuteSQL(String.Format("UPDATE skr SET vat={0} WHERE vat={1} and kontenrahmen='{2}'", vatMax, vatMaxBefore, accountFrame))
         result = result And Not dbUpdate.hasError
 
         If changePriceLists = True Then
@@ -95,7 +95,7 @@ Public Class MainForm
 
     End Sub
 
-    Private Sub TagOptimize()
+    Private Sub SetCreditConnectionString()
         My.Settings.CodeCreditConnectionString = _credp_
 
     End Sub
@@ -104,15 +104,15 @@ Public Class MainForm
 
         ' Testen ob calrodex offen ist
         ' Meldung ausgeben und beenden
-        Dim SAP_Running As Boolean = False
+        Dim CalrodexRunning As Boolean = False
         Dim ProcessList_ As Process() = Process.GetProcesses
         Dim CalroDexProgs() = Process.GetProcessesByName("calrodex")
         Dim Anzahl As Integer = CalroDexProgs.Count
         If Anzahl > 0 Then
-            SAP_Running = True
+            CalrodexRunning = True
         End If
         ' Abbrechen, wenn calrodex offen
-        If SAP_Running = True Then
+        If CalrodexRunning = True Then
             MsgBox("Bitte beenden Sie Calrodex, und bestätigen Sie mit 'OK'.")
             Exit Sub
         End If

@@ -11,7 +11,7 @@ Public Class RegistryTests
     Public Sub DataDirectory_IsKeptOrElseTheProgramsFolder()
         Assert.Equal(Folder, CApplicationManager.DataDirectory)
         AppDomain.CurrentDomain.SetData("DataDirectory", Nothing)
-        CApplicationManager.Initizalize()
+        CApplicationManager.Initialize()
         Assert.Equal(AppDomain.CurrentDomain.BaseDirectory, CApplicationManager.DataDirectory)
     End Sub
 

@@ -21,7 +21,7 @@ Friend Module TestDatabases
             IO.File.Delete(file)
             Sql(file, IO.File.ReadAllText(script))
         Next
-        CApplicationManager.Initizalize()
+        CApplicationManager.Initialize()
         Dim manager As CDatabaseManager = CDatabaseManager.Create()
         manager.InitConfig()
         manager.Init("", "")
