@@ -215,7 +215,7 @@ Public MustInherit Class CDbObjectGeneric
         ' This is decided before PrepareSelect begins a transaction. Only a call that found none
         ' finishes the select; inside an outer select, the commit and close are left to that
         ' caller.
-        Dim finish As Boolean = IIf(transaction Is Nothing, True, False)
+        Dim finish As Boolean = transaction Is Nothing
         Dim outerCmd As OleDbCommand = cmd
         Dim outerReader As OleDbDataReader = dataReader
         PrepareSelect("SELECT Max(" & columnName & ") as maxi FROM " & tablename)
@@ -348,8 +348,7 @@ Public MustInherit Class CDbObjectGeneric
     ''' </summary>
     ''' <returns>False if there is no more data</returns>
     Protected Function Read() As Boolean
-        Dim result As Boolean = dataReader.Read()
-        Return result
+        Return dataReader.Read()
     End Function
 
     ''' <summary>
@@ -357,8 +356,7 @@ Public MustInherit Class CDbObjectGeneric
     ''' </summary>
     ''' <param name="colName">name of the value to be read</param>
     Protected Function Value(colName As String) As Object
-        Dim buffer As Object = dataReader.Item(colName)
-        Return buffer
+        Return dataReader.Item(colName)
     End Function
 
     ''' <summary>

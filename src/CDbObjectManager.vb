@@ -97,7 +97,7 @@ Public Class CDbObjectManager
     Public ReadOnly Property IsZeroPriced As Boolean
         Get
             If Obj IsNot Nothing Then
-                Return IIf(CDbl(Obj.price) = 0.0, True, False)
+                Return Obj.price = 0
             End If
         End Get
     End Property
@@ -128,7 +128,7 @@ Public Class CDbObjectManager
 
     Public ReadOnly Property Exist As Boolean
         Get
-            Return IIf(Obj IsNot Nothing, True, False)
+            Return Obj IsNot Nothing
         End Get
     End Property
 

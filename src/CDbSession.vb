@@ -403,16 +403,14 @@ Public Class CDbSession
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function Read() As Boolean
-        Dim result As Boolean = dataReader.Read()
-        Return result
+        Return dataReader.Read()
     End Function
 
     ''' <summary>
     ''' Needs a reader positioned by Read after a SELECT; after a non-query dataReader is Nothing.
     ''' </summary>
     Public Function Value(ByVal colName As String) As Object
-        Dim result As Object = dataReader(colName)
-        Return result
+        Return dataReader(colName)
     End Function
 
     ''' <summary>

@@ -354,7 +354,7 @@ Public MustInherit Class CDbSessionObject
         ElseIf res2 <> "" And nos.Contains("%" & res2) Then
             res = False
         Else
-            res = IIf(res2 <> "", True, False)
+            res = res2 <> ""
         End If
         Return res
     End Function

@@ -75,7 +75,7 @@ Partial Public Class CVersion
     Friend ReadOnly Property IsCorrect() As Boolean
         Get
             ' A version counts as stored only when it has a row id and a main part above 0.
-            Return (IIf(id > 0 And main > 0, True, False))
+            Return id > 0 And main > 0
         End Get
     End Property
 

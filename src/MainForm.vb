@@ -22,7 +22,6 @@ Public Class MainForm
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
         '
         InitializeCredentials()
-        Dim dataDir As Object = AppDomain.CurrentDomain.GetData("DataDirectory")
         Try
             dbManager = CDatabaseManager.Create
             dbManager.InitConfig()
@@ -105,10 +104,8 @@ Public Class MainForm
         ' Testen ob calrodex offen ist
         ' Meldung ausgeben und beenden
         Dim CalrodexRunning As Boolean = False
-        Dim ProcessList_ As Process() = Process.GetProcesses
         Dim CalroDexProgs() = Process.GetProcessesByName("calrodex")
-        Dim Anzahl As Integer = CalroDexProgs.Count
-        If Anzahl > 0 Then
+        If CalroDexProgs.Count > 0 Then
             CalrodexRunning = True
         End If
         ' Abbrechen, wenn calrodex offen

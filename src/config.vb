@@ -101,8 +101,7 @@ Public Class CDbAdoxSession
 		' returned.
 		Try
 			OpenConnection()
-			Dim table As New ADOX.Table
-			table = catalog.Tables(tablename)
+			Dim table As ADOX.Table = catalog.Tables(tablename)
 			If table IsNot Nothing Then
 				' This Jet provider property decides whether a text column may hold an empty
 				' string instead of only null.
@@ -126,8 +125,7 @@ Public Class CDbAdoxSession
 		Dim retValue As Boolean = True
 		Try
 			OpenConnection()
-			Dim table As New ADOX.Table
-			table = catalog.Tables(tablename)
+			Dim table As ADOX.Table = catalog.Tables(tablename)
 			If table IsNot Nothing Then
 				' The value is written as given. If the column's type does not accept it, the
 				' provider raises and the method returns false.
@@ -153,25 +151,22 @@ Public Class CDbAdoxSession
 		Try
 			OpenConnection()
 
-			Dim table As New ADOX.Table
-			table = catalog.Tables(tablename)
+			Dim table As ADOX.Table = catalog.Tables(tablename)
 			If table IsNot Nothing Then
 				newCol = New ADOX.Column
-				Dim c As CAdoCol = column
 				' Setting ParentCatalog before the column is appended gives the column access
 				' to the Jet provider's property collection, which is used below.
 				newCol.ParentCatalog = catalog
-				newCol.Name = c.Name
-				newCol.Attributes = c.Attributes
-				newCol.Precision = c.Precision
-				newCol.DefinedSize = c.DefinedSize
+				newCol.Name = column.Name
+				newCol.Attributes = column.Attributes
+				newCol.Precision = column.Precision
+				newCol.DefinedSize = column.DefinedSize
 				' The column is always appended as adVarWChar, whatever Type the CAdoCol
 				' holds. Its length comes from DefinedSize set above.
 				table.Columns.Append(newCol, ADOX.DataTypeEnum.adVarWChar, 0)
 				' This must stay after Append. The provider-specific property only applies
 				' once the column belongs to a table in the catalog.
-				newCol.Properties("Jet OLEDB:Allow Zero Length").Value = c.Zerolength
-				c = Nothing
+				newCol.Properties("Jet OLEDB:Allow Zero Length").Value = column.Zerolength
 			End If
 			CloseConnection()
 		Catch ex As Exception
@@ -189,10 +184,9 @@ Public Class CDbAdoxSession
 	''' <returns>true if successful</returns>
 	Public Function AddColumnsToTable(ByVal tablename As String, ByVal columns() As CAdoCol) As Boolean
 		Dim retValue As Boolean = True
-		Dim table As New ADOX.Table
 		Try
 			OpenConnection()
-			table = catalog.Tables(tablename)
+			Dim table As ADOX.Table = catalog.Tables(tablename)
 			If table IsNot Nothing Then
 				For Each c As CAdoCol In columns
 					retValue = AddColumnToTable(tablename, c) And retValue
@@ -240,7 +234,6 @@ Public Class CDbAdoxSession
 	''' <param name="newTablename">new table name</param>
 	Public Function RenameTable(ByVal oldTablename, ByVal newTablename) As Boolean
 		Dim retValue As Boolean = True
-		Dim table As New ADOX.Table
 		Try
 			OpenConnection()
 			' Assigning Name on an existing catalog entry renames the table in the database
@@ -267,8 +260,7 @@ Public Class CDbAdoxSession
 		Dim retValue As Boolean = True
 		Try
 			OpenConnection()
-			Dim table As New ADOX.Table
-			table = catalog.Tables(tablename)
+			Dim table As ADOX.Table = catalog.Tables(tablename)
 			If table IsNot Nothing Then
 				' The column is renamed the same way, through its entry in the catalog.
 				table.Columns(oldColumnName).Name = newColumnName

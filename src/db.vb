@@ -245,13 +245,11 @@ Public Class CSkrData
 	''' </summary>
 	Protected Overrides ReadOnly Property session As CDbSession
 		Get
-			Dim sess As CDbSession
 			If (_connectedSession IsNot Nothing) Then
-				sess = _connectedSession
+				Return _connectedSession
 			Else
-				sess = _session
+				Return _session
 			End If
-			Return sess
 		End Get
 	End Property
 	''' <summary>
