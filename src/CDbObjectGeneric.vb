@@ -600,22 +600,22 @@ Public MustInherit Class CDbObjectGeneric
             ' even for an unlisted code.
             If (CStr(tab.Rows(i).Item("COLUMN_NAME")) = colname) Then
                 Select Case tab.Rows(i).Item("DATA_TYPE")
-                    Case 2
+                    Case OleDbType.SmallInt
                         result = DbType.Int16
                         Exit For
-                    Case 3
+                    Case OleDbType.Integer
                         result = DbType.Int32
                         Exit For
-                    Case 7
+                    Case OleDbType.Date
                         result = DbType.DateTime
                         Exit For
-                    Case 11
+                    Case OleDbType.Boolean
                         result = DbType.Boolean
                         Exit For
-                    Case 17
+                    Case OleDbType.UnsignedTinyInt
                         result = DbType.Byte
                         Exit For
-                    Case 130
+                    Case OleDbType.WChar
                         result = DbType.AnsiString
                         Exit For
                     Case Else
