@@ -539,10 +539,10 @@ Public Class CDbSession
 
 #End Region
 
-#Region "Convinience methods"
+#Region "Convenience methods"
 
     ''' <summary>
-    ''' Convinience method for selecting the number
+    ''' Convenience method for selecting the number
     ''' of entries in a table
     ''' </summary>
     ''' <param name="table"></param>
@@ -1003,14 +1003,14 @@ Public Class CDbSession
     '''   Allows or disallows a zero-length string for a column.
     ''' </summary>
     ''' <param name="tablename">The name of the table.</param>
-    ''' <param name="columname">The name of the column.</param>
+    ''' <param name="columnname">The name of the column.</param>
     ''' <returns>TRUE if the zero length is allowed, FALSE if not.</returns>
-    Public Function AllowColumnZero(ByVal tablename As String, ByVal columname As String) As Boolean
+    Public Function AllowColumnZero(ByVal tablename As String, ByVal columnname As String) As Boolean
 
         ' A new CDbAdoxSession is built from this connection's string on each call.
         Dim adoxSession As New CDbAdoxSession(connection.ConnectionString)
 
-        Return adoxSession.AllowColumnZero(tablename, columname)
+        Return adoxSession.AllowColumnZero(tablename, columnname)
     End Function
 
     ''' <summary>

@@ -188,7 +188,7 @@ Public MustInherit Class CDbSessionObject
     ''' The separator goes only between names: columns id and name give "id;name". Returns an empty
     ''' string when there is no table name.
     ''' </summary>
-    Friend Function GetColumNamesAsCSV(Optional separator As String = ";") As String
+    Friend Function GetColumnNamesAsCSV(Optional separator As String = ";") As String
         Dim res As String = ""
         If tablename <> "" Then
             Dim cols As List(Of String) = session.GetTableCols(tablename)
@@ -209,7 +209,7 @@ Public MustInherit Class CDbSessionObject
     End Function
 
     ''' <summary>
-    ''' Values come in the same column order as GetColumNamesAsCSV, so the two lines pair up for
+    ''' Values come in the same column order as GetColumnNamesAsCSV, so the two lines pair up for
     ''' SetDataAsCSV.
     ''' </summary>
     Friend Function GetDataAsCSV(Optional separator As String = ";") As String

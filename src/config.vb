@@ -93,9 +93,9 @@ Public Class CDbAdoxSession
 	''' set column zero length attribute
 	''' </summary>
 	''' <param name="tablename">table name</param>
-	''' <param name="columname">column name</param>
+	''' <param name="columnname">column name</param>
 	''' <returns>true, if successful</returns>
-	Public Function AllowColumnZero(ByVal tablename As String, ByVal columname As String) As Boolean
+	Public Function AllowColumnZero(ByVal tablename As String, ByVal columnname As String) As Boolean
 		Dim retValue As Boolean = True
 		' On any failure the message goes to _errMsg, the connection is closed and false is
 		' returned.
@@ -105,7 +105,7 @@ Public Class CDbAdoxSession
 			If table IsNot Nothing Then
 				' This Jet provider property decides whether a text column may hold an empty
 				' string instead of only null.
-				table.Columns(columname).Properties("Jet OLEDB:Allow Zero Length").Value = True
+				table.Columns(columnname).Properties("Jet OLEDB:Allow Zero Length").Value = True
 			End If
 			CloseConnection()
 		Catch ex As Exception
@@ -119,9 +119,9 @@ Public Class CDbAdoxSession
 	''' set column default value
 	''' </summary>
 	''' <param name="tablename">table name</param>
-	''' <param name="columname">column name</param>
+	''' <param name="columnname">column name</param>
 	''' <param name="value">new default value</param>
-	Public Function SetColumnDefault(ByVal tablename As String, ByVal columname As String, ByVal value As Object) As Boolean
+	Public Function SetColumnDefault(ByVal tablename As String, ByVal columnname As String, ByVal value As Object) As Boolean
 		Dim retValue As Boolean = True
 		Try
 			OpenConnection()
@@ -129,7 +129,7 @@ Public Class CDbAdoxSession
 			If table IsNot Nothing Then
 				' The value is written as given. If the column's type does not accept it, the
 				' provider raises and the method returns false.
-				table.Columns(columname).Properties("Default").Value = value
+				table.Columns(columnname).Properties("Default").Value = value
 			End If
 			CloseConnection()
 		Catch ex As Exception
