@@ -103,11 +103,8 @@ Public Class MainForm
 
         ' Testen ob calrodex offen ist
         ' Meldung ausgeben und beenden
-        Dim CalrodexRunning As Boolean = False
         Dim CalroDexProgs() = Process.GetProcessesByName("calrodex")
-        If CalroDexProgs.Count > 0 Then
-            CalrodexRunning = True
-        End If
+        Dim CalrodexRunning As Boolean = CalroDexProgs.Count > 0
         ' Abbrechen, wenn calrodex offen
         If CalrodexRunning = True Then
             MsgBox("Bitte beenden Sie Calrodex, und bestätigen Sie mit 'OK'.")
